@@ -221,8 +221,7 @@ Public Class SamplesDictionaryBase
             End If
         Loop
         If OptionCounter = 0 Then
-            ' Written without a line ending.
-            Print(FileOut, "NONE")
+            Print(FileOut, "NONE" & NL)
         End If
 
         Try
