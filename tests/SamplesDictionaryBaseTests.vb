@@ -137,11 +137,12 @@ Public Class SamplesDictionaryBaseTests
     Public Sub MapkeysGetASummaryAndKeepTheirContinuationLines()
         Dim mapkey = "mapkey $F2 @MAPKEY_NAMEOpen a part;@MAPKEY_LABELOpen;\"
         Dim continued = "mapkey(continued) ~ Activate `main_dlg_cur` `File.psh_open`;"
-        Dim result = Convert(mapkey, "bell no", continued, "mapkey $F3 @MAPKEY_NAMESave;\", "mapkey(continued) ~ Command `ProCmdModelSave`;")
+        Dim save = "mapkey $F3 @MAPKEY_NAMESave;\"
+        Dim saveContinued = "mapkey(continued) ~ Command `ProCmdModelSave`;"
+        Dim result = Convert(mapkey, "bell no", continued, save, saveContinued)
         Assert.EndsWith("!Mapkey Liste" & vbCrLf & "!----------------------------------" & vbCrLf &
             "! $F2:    Open a part;@MAPKEY_LABELOpen" & vbCrLf & "! $F3:    Save" & vbCrLf &
-            mapkey & vbCrLf & continued & vbCrLf & "mapkey $F3 @MAPKEY_NAMESave;\" & vbCrLf &
-            "mapkey(continued) ~ Command `ProCmdModelSave`;" & vbCrLf, result)
+            mapkey & vbCrLf & continued & vbCrLf & save & vbCrLf & saveContinued & vbCrLf, result)
         Assert.DoesNotContain("mapkey", result.Substring(0, result.IndexOf("!Mapkey Liste")))
     End Sub
 End Class
