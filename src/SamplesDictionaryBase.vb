@@ -96,6 +96,7 @@ Public Class SamplesDictionaryBase
                 Continue Do
             End If
 
+            If dummyl > UBound(dummy) Then ReDim Preserve dummy(2 * dummyl)
             dummy(dummyl) = tok(0)
             ' A layer is keyed by "def_layer name", so each layer keeps its own entry and the
             ' value holds the whole line. A later line with the same key overwrites the earlier

@@ -94,6 +94,7 @@ Public Class SamplesDictionaryBaseTests
         Assert.Contains("! Gruppe umgebung" & vbCrLf & "bell no" & vbCrLf & vbCrLf, result)
         Assert.DoesNotContain("bell yes", result)
         Assert.DoesNotContain("trail_dir", result)
+        Assert.Contains("bell no" & vbCrLf, Convert(Enumerable.Repeat("bell yes", 2501).Append("bell no").ToArray()))
     End Sub
 
     <Fact>
