@@ -291,14 +291,14 @@ Public Class SamplesDictionaryBase
             str1 = LineInput(FileIn)
             temp = str1 + ControlChars.Cr + ControlChars.Lf
             tok = str1.Split 'Teile jede Zeile in Wörter auf
-            ' Needs at least two tokens, since tok(1) is the key sequence.
-            If tok(0) = "mapkey" Then
+            ' A mapkey line without a key sequence (tok(1)) gets no summary.
+            If tok(0) = "mapkey" And tok.Length > 1 Then
                 ' Drops everything up to the first "@" plus the 11 characters after it. If "@" is
                 ' at position 10, the first 21 characters go. Without an "@", InStr gives 0, so
-                ' the first 11 characters are dropped.
-                str2 = Right(str1, str1.Length - InStr(1, str1, "@") - 11)
-                ' Drops the last two characters of the remaining text.
-                str2 = Left(str2, str2.Length - 2)
+                ' the first 11 characters are dropped. A shorter line leaves nothing.
+                str2 = Right(str1, Math.Max(0, str1.Length - InStr(1, str1, "@") - 11))
+                ' Drops the last two characters of the remaining text, or all of a shorter one.
+                str2 = Left(str2, Math.Max(0, str2.Length - 2))
                 Print(FileOut, "! " & tok(1) & ":    " & str2 & NL)
             End If
 

@@ -145,5 +145,7 @@ Public Class SamplesDictionaryBaseTests
             "! $F2:    Open a part;@MAPKEY_LABELOpen" & vbCrLf & "! $F3:    Save" & vbCrLf &
             mapkey & vbCrLf & continued & vbCrLf & save & vbCrLf & saveContinued & vbCrLf, result)
         Assert.DoesNotContain("mapkey", result.Substring(0, result.IndexOf("!Mapkey Liste")))
+        Assert.EndsWith("! x;:    " & vbCrLf & "! $F2:    " & vbCrLf & "mapkey x;" & vbCrLf & "mapkey $F2 @MAPKEY_NAME" & vbCrLf & "mapkey" & vbCrLf,
+            Convert("mapkey x;", "mapkey $F2 @MAPKEY_NAME", "mapkey"))
     End Sub
 End Class
