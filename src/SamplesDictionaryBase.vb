@@ -76,7 +76,7 @@ Public Class SamplesDictionaryBase
         Print(FileOut, "!!-----------------------------------------------------" & NL)
         Print(FileOut, "!! Version 0.3 Configurator for Wildfire 2.0" & NL)
         ' The date is formatted with the current culture.
-        Print(FileOut, "!! " & CType(Now(), String) & NL)
+        Print(FileOut, "!! " & Now() & NL)
         Print(FileOut, "!!-----------------------------------------------------" & NL)
 
         'Input datei "Block by Block" lesen
